@@ -449,11 +449,11 @@ Public Class IR
 			End If
 			Progress = NewProgress
 			If RecordedSampleCount >= PlaybackTotSamples - 192000 Then
-				_MicTestStatus = eMicTestStatus.TEST_STOPPED
 				PeakValue = CSng(0.00001)
 				Progress = 100
 				DeviceClose()
 				SweepReader.Close()
+				_MicTestStatus = eMicTestStatus.TEST_STOPPED
 				Exit Do
 			End If
 			System.Threading.Thread.Sleep(100)
@@ -461,7 +461,7 @@ Public Class IR
 	End Sub
 
 	Private Sub IR_Compute()
-		Dim RecReader As New WaveFileReader("Rec.Wav")
+		Dim RecReader As New WaveFileReader("Rec.wav")
 		Dim RecSamples(CInt(RecReader.SampleCount - 1)) As Single
 		Dim RecSampleProv As ISampleProvider = RecReader.ToSampleProvider()
 		RecSampleProv.Read(RecSamples, 0, CInt(RecReader.SampleCount))
