@@ -181,6 +181,7 @@ Public Class IR
 			AsioDev.InitRecordAndPlayback(SweepReader, 1, SamplingRate)
 		Catch ex As Exception
 			DeviceClose()
+			SweepReader.Close()
 			Return "Invalid recording sampling rate"
 		End Try
 		AddHandler AsioDev.AudioAvailable, AddressOf Measure_AudioAvailable
@@ -268,6 +269,7 @@ Public Class IR
 			AsioDev.InitRecordAndPlayback(SweepReader, 1, Fs)
 		Catch ex As Exception
 			DeviceClose()
+			SweepReader.Close()
 			Return "Invalid recording sampling rate"
 		End Try
 		AddHandler AsioDev.AudioAvailable, AddressOf MicTest_AudioAvailable
@@ -307,12 +309,12 @@ Public Class IR
 			_IR_PlotTime(i) = CDbl((i - FFT_SIZE / 2) * 1000 / Fs)
 		Next
 
-		SMin = CInt(CDbl(_IR_Samples.Length) / 2)
+		SMin = CInt(CDbl(Math.Min(_IR_Samples.Length, FFT_SIZE)) / 2)
 
 		ReDim _IR_PlotSamples(FFT_SIZE - 1)
-		For i As Integer = 0 To _IR_Samples.Length - 1
-			' Centres the supplied IR, putting its sample SMin at index FFT_SIZE/2. An IR longer
-			' than FFT_SIZE runs past the buffer.
+		For i As Integer = 0 To Math.Min(_IR_Samples.Length, FFT_SIZE) - 1
+			' Centres the supplied IR, putting its sample SMin at index FFT_SIZE/2. Of an IR longer
+			' than FFT_SIZE only the first FFT_SIZE samples fit.
 			_IR_PlotSamples(CInt(FFT_SIZE / 2 - SMin + i)) = IR(i)
 		Next
 
@@ -503,6 +505,7 @@ Public Class IR
 		If StopSample > x.Length - 1 Then
 			StopSample = x.Length - 1
 			BwSamples = StopSample - PeakIndex
+			Length = FadeSamples + BwSamples + 1
 		End If
 		Dim tmpHr(FFT_SIZE - 1) As Double
 		Dim Win() As Double = Window.TukeyWin(Length, 0.3)

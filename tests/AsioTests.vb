@@ -52,6 +52,11 @@ Public Class AsioTests
             Assert.InRange(R.IR_Magn(k), -1.0, 1.0)
         Next
         Assert.False(IO.File.Exists("Rec.wav"))
+        ' With no reverb time the response peak lies near the end of the recording.
+        WriteSweep(48000, 0.105)
+        Assert.Equal("", R.Measure(0, 0, 0, 48000, 0, "sweep.wav", "invsweep.wav"))
+        WaitFor(Function() R.MeasureStatus = 3)
+        Assert.InRange(R.IR_Magn(683), -1.0, 1.0)
     End Sub
 
     <Fact>
@@ -66,6 +71,10 @@ Public Class AsioTests
         Assert.Equal("Can't open ASIO device", R.MicTest(1, 0, 0, 48000, "sweep.wav"))
         WriteSweep(8000, 0.1)
         Assert.Equal("Invalid recording sampling rate", R.Measure(0, 0, 0, 8000, 100, "sweep.wav", "invsweep.wav"))
+        ' A refused run leaves tmp.wav free for the next one.
+        IO.File.Open("tmp.wav", IO.FileMode.Open, IO.FileAccess.ReadWrite, IO.FileShare.None).Dispose()
+        Assert.Equal("Invalid recording sampling rate", R.MicTest(0, 0, 0, 8000, "sweep.wav"))
+        IO.File.Open("tmp.wav", IO.FileMode.Open, IO.FileAccess.ReadWrite, IO.FileShare.None).Dispose()
         Assert.Equal(0, R.MeasureStatus)
     End Sub
 

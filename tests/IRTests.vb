@@ -19,6 +19,12 @@ Public Class IRTests
         For Each Gd As Double In R.IR_GroupDelay
             Assert.Equal(10 * 1000 / 48000.0, Gd, 6)
         Next
+        ' Of a response longer than the plot, the first 4096 samples are taken.
+        Dim LongIR(8191) As Double
+        LongIR(100) = 1.0
+        R.Import(LongIR, 48000)
+        Assert.Equal(1.0, R.IR_PlotSamples(100))
+        Assert.InRange(R.IR_Magn.Max(Function(m) Math.Abs(m)), 0, 0.000001)
     End Sub
 
     <Fact>
