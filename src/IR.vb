@@ -170,6 +170,7 @@ Public Class IR
 
 		Catch
 			DeviceClose()
+			SweepWavReader.Close()
 			Return "Can't create temp wav file"
 		End Try
 		myWriter.Close()
@@ -258,6 +259,7 @@ Public Class IR
 			myWriter.WriteSamples(z, 0, z.Length)
 		Catch
 			DeviceClose()
+			TestWavReader.Close()
 			Return "Can't create temp wav file"
 		End Try
 		myWriter.Close()
@@ -414,14 +416,14 @@ Public Class IR
 	End Sub
 	Private Sub MeasureBackgroundTask()
 		Do
-			Dim NewProgress As Integer = CInt(100.0F * RecordedSampleCount / (PlaybackTotSamples - 192000))
+			Dim NewProgress As Integer = CInt(100.0F * RecordedSampleCount / (PlaybackTotSamples - 4 * SweepReader.WaveFormat.SampleRate))
 			If NewProgress < 0 Then
 				NewProgress = 0
 			ElseIf NewProgress > 100 Then
 				NewProgress = 100
 			End If
 			Progress = NewProgress
-			If RecordedSampleCount >= PlaybackTotSamples - 192000 Then
+			If RecordedSampleCount >= PlaybackTotSamples - 4 * SweepReader.WaveFormat.SampleRate Then
 				' The device is stopped first so no callback writes to RecWriter after it closes.
 				DeviceClose()
 				SweepReader.Close()
@@ -443,14 +445,14 @@ Public Class IR
 
 	Private Sub MicTestBackgroundTask()
 		Do
-			Dim NewProgress As Integer = CInt(100.0F * RecordedSampleCount / (PlaybackTotSamples - 192000))
+			Dim NewProgress As Integer = CInt(100.0F * RecordedSampleCount / (PlaybackTotSamples - 4 * SweepReader.WaveFormat.SampleRate))
 			If NewProgress < 0 Then
 				NewProgress = 0
 			ElseIf NewProgress > 100 Then
 				NewProgress = 100
 			End If
 			Progress = NewProgress
-			If RecordedSampleCount >= PlaybackTotSamples - 192000 Then
+			If RecordedSampleCount >= PlaybackTotSamples - 4 * SweepReader.WaveFormat.SampleRate Then
 				PeakValue = CSng(0.00001)
 				Progress = 100
 				DeviceClose()
