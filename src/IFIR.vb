@@ -301,8 +301,8 @@ Public Class IFIR
             Next
         End If
 
-        ' &H1000 equals FFT_SIZE, so at 48000 Hz one bin is 11.72 Hz.
-        Dim FreqStep As Double = _Fs / &H1000
+        ' At 48000 Hz one bin is 11.72 Hz.
+        Dim FreqStep As Double = _Fs / FFT_SIZE
 
         ' Calc lower correction freq.
         Dim kk0 As Integer = CInt(Math.Round(1.0 * UpperFreq / FreqStep))
@@ -708,7 +708,7 @@ Public Class IFIR
             ' NumberOfZeros. With 640 taps and 3 zeros it starts at 1730, which puts index
             ' 2048 at tap 318. The index must stay within 0..4095, which limits how far
             ' Latency may differ from PreRinging.
-            _FilterCoeff(ii) = TargetIR(CInt((4096 - _FLen) / 2 + NumberOfZeros + ii - 1))
+            _FilterCoeff(ii) = TargetIR(CInt((FFT_SIZE - _FLen) / 2 + NumberOfZeros + ii - 1))
             If Math.Abs(_FilterCoeff(ii)) > max Then
                 max = Math.Abs(_FilterCoeff(ii))
             End If
@@ -747,7 +747,7 @@ Public Class IFIR
             ' Group delay in ms comes from the phase step between neighbouring bins, which are
             ' 2*pi*Fs/4096 rad/s apart. A 48-sample delay at 48000 Hz yields 1 ms. The value
             ' at index i is labelled by _PlotGroupDelayFreq at the upper bin, i+1.
-            _FilterGroupDelay(i) = (-4096000.0) / (2 * Math.PI * _Fs) * (FilterPhase(i + 1) - FilterPhase(i))
+            _FilterGroupDelay(i) = -FFT_SIZE * 1000.0 / (2 * Math.PI * _Fs) * (FilterPhase(i + 1) - FilterPhase(i))
         Next
 
         '=====================================================================================
@@ -772,7 +772,7 @@ Public Class IFIR
         ReDim _IRxFIR_GroupDelay(2047)
 
         For i As Integer = 0 To 2047
-            _IRxFIR_GroupDelay(i) = (-4096000.0) / (2 * Math.PI * _Fs) * (TinstPhase(i + 1) - TinstPhase(i))
+            _IRxFIR_GroupDelay(i) = -FFT_SIZE * 1000.0 / (2 * Math.PI * _Fs) * (TinstPhase(i + 1) - TinstPhase(i))
         Next
 
         Return Clipping
