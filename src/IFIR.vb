@@ -644,10 +644,6 @@ Public Class IFIR
 
         Dim Clipping As Integer = 0
 
-        Dim HTemAbs As Double
-        Dim iBias As Integer
-        Dim Lat As Double
-
         ' Create the TargetCurve complex array
         Dim TargetResComplex() As Complex.ComplexDouble
         ReDim TargetResComplex(FFT_SIZE - 1)
