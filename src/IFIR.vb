@@ -305,7 +305,7 @@ Public Class IFIR
         Dim FreqStep As Double = _Fs / FFT_SIZE
 
         ' Calc lower correction freq.
-        Dim kk0 As Integer = CInt(Math.Round(1.0 * UpperFreq / FreqStep))
+        Dim kk0 As Integer = CInt(Math.Round(UpperFreq / FreqStep))
 
         ' Calc knee point indexes
         Dim Bandwidth As Double = 1.0 / 6.0
@@ -550,7 +550,7 @@ Public Class IFIR
         ' LF_MinF sits half an octave below _LowerFreq for short filters and a quarter octave
         ' below for long ones. 300 Hz at 48000 Hz gives bin 18.
         Dim LF_MinF As Integer = CInt(Math.Round((_LowerFreq * 2 ^ (-LatencySpeedFact / 2)) / FreqStep))
-        Dim LF_MaxF As Integer = CInt((Math.Round((1 + LF_MinF) * 2 ^ (LatencySpeedFact)) - 1))
+        Dim LF_MaxF As Integer = CInt(Math.Round((1 + LF_MinF) * 2 ^ LatencySpeedFact) - 1)
 
         Dim ROC As Double = 0.0
 
@@ -560,7 +560,7 @@ Public Class IFIR
 
         ROC = ROC / (LF_MaxF - LF_MinF + 1)
 
-        Dim FLbin As Integer = CInt(Math.Round(Math.Floor(_LowerFreq / FreqStep)))
+        Dim FLbin As Integer = CInt(Math.Floor(_LowerFreq / FreqStep))
         Dim k As Double = Math.Floor(Math.Abs(HInvPhase(FLbin)) / (2 * Math.PI))
         ' Removes whole 2*pi turns so HInvPhase(FLbin) ends within [-pi, pi]. Each bin moves
         ' by a whole multiple of 2*pi, which leaves the complex response unchanged.
@@ -580,7 +580,7 @@ Public Class IFIR
         ' This is a constant delay, with no low-frequency phase correction. At 48000 Hz and
         ' 300 Hz, FLbin is floor(25.6) = 25.
         For ii As Integer = 1 To FLbin
-            HInvPhase(ii) = CDbl(ii) / CDbl(FLbin) * HInvPhase(FLbin)
+            HInvPhase(ii) = ii / FLbin * HInvPhase(FLbin)
             HInvPhase(FFT_SIZE - ii) = -HInvPhase(ii)
         Next
 
@@ -611,7 +611,7 @@ Public Class IFIR
 
         _PlotTime = New Double(_FLen - 1) {}
         For nn As Integer = 0 To _FLen - 1
-            _PlotTime(nn) = CDbl(nn * 1000) / Fs
+            _PlotTime(nn) = nn * 1000 / Fs
         Next
 
         _IRxFIR_PlotTime = New Double(FFT_SIZE - 1) {}
@@ -659,11 +659,11 @@ Public Class IFIR
 
         Else
             For i As Integer = 0 To 2048
-                TargetResComplex(i) = New Complex.ComplexDouble(_TempCpxBuf(i).R, _TempCpxBuf(i).I)
+                TargetResComplex(i) = _TempCpxBuf(i)
             Next
 
             For i As Integer = 2049 To 4095
-                TargetResComplex(i) = New Complex.ComplexDouble(_TempCpxBuf(i).R, _TempCpxBuf(i).I)
+                TargetResComplex(i) = _TempCpxBuf(i)
             Next
         End If
 

@@ -189,7 +189,7 @@ Public Class IR
 		RecWriter = New WaveFileWriter("Rec.wav", New WaveFormat(SamplingRate, 1))
 		' Length of tmp.wav (sweep plus silence) in frames at its own rate. The background loop
 		' compares it with the count of recorded mono samples.
-		PlaybackTotSamples = CInt(CDbl(SweepReader.TotalTime.TotalMilliseconds) * SweepReader.WaveFormat.SampleRate / 1000)
+		PlaybackTotSamples = CInt(SweepReader.TotalTime.TotalMilliseconds * SweepReader.WaveFormat.SampleRate / 1000)
 		RecordedSampleCount = 0
 		Progress = 0
 
@@ -276,7 +276,7 @@ Public Class IR
 		End Try
 		AddHandler AsioDev.AudioAvailable, AddressOf MicTest_AudioAvailable
 
-		PlaybackTotSamples = CInt(CDbl(SweepReader.TotalTime.TotalMilliseconds) * SweepReader.WaveFormat.SampleRate / 1000)
+		PlaybackTotSamples = CInt(SweepReader.TotalTime.TotalMilliseconds * SweepReader.WaveFormat.SampleRate / 1000)
 		RecordedSampleCount = 0
 		Progress = 0
 
@@ -308,10 +308,10 @@ Public Class IR
 		ReDim _IR_PlotTime(FFT_SIZE - 1)
 		For i As Integer = 0 To _IR_PlotTime.Length - 1
 			' Time axis in ms, with 0 at index FFT_SIZE/2. At 48 kHz index 0 is -42.67 ms.
-			_IR_PlotTime(i) = CDbl((i - FFT_SIZE / 2) * 1000 / Fs)
+			_IR_PlotTime(i) = (i - FFT_SIZE / 2) * 1000 / Fs
 		Next
 
-		SMin = CInt(CDbl(Math.Min(_IR_Samples.Length, FFT_SIZE)) / 2)
+		SMin = CInt(Math.Min(_IR_Samples.Length, FFT_SIZE) / 2)
 
 		ReDim _IR_PlotSamples(FFT_SIZE - 1)
 		For i As Integer = 0 To Math.Min(_IR_Samples.Length, FFT_SIZE) - 1
@@ -330,7 +330,7 @@ Public Class IR
 			' 10*log10 of |X|^2 gives dB. The 1e-20 keeps an all-zero bin at -200 dB instead of
 			' -Infinity. Bins 0..FFT_SIZE/2 cover DC to Nyquist.
 			_IR_Magn(i) = 10d * System.Math.Log10(d + 1.0E-20)
-			_IR_MagnFreq(i) = CDbl(i) * FreqRes
+			_IR_MagnFreq(i) = i * FreqRes
 		Next
 
 
@@ -343,7 +343,7 @@ Public Class IR
 			' ms at 48 kHz. Each value sits at the upper bin of its pair, giving FFT_SIZE/2
 			' values.
 			_IR_GroupDelay(i) = -FFT_SIZE * 1000 / (2d * System.Math.PI * Fs) * (UnwrapDat(i + 1) - UnwrapDat(i))
-			_IR_GroupDelayFreq(i) = CDbl(i + 1) * FreqRes
+			_IR_GroupDelayFreq(i) = (i + 1) * FreqRes
 		Next
 
 		Return 0
@@ -434,7 +434,7 @@ Public Class IR
 				_MeasureStatus = eMeasureStatus.MEASURE_COMPUTING
 				IR_Compute()
 				_MeasureStatus = eMeasureStatus.MEASURE_COMPLETED
-				PeakValue = CSng(0.00001)
+				PeakValue = 0.00001F
 				Progress = 100
 				System.IO.File.Delete("tmp.wav")
 				Exit Do
@@ -453,7 +453,7 @@ Public Class IR
 			End If
 			Progress = NewProgress
 			If RecordedSampleCount >= PlaybackTotSamples - 4 * SweepReader.WaveFormat.SampleRate Then
-				PeakValue = CSng(0.00001)
+				PeakValue = 0.00001F
 				Progress = 100
 				DeviceClose()
 				SweepReader.Close()
@@ -530,7 +530,7 @@ Public Class IR
 
 		' Scales so the mean magnitude over SMin..SMax Hz is 1. At 48 kHz the bins run from
 		' round(25.6)=26 to round(682.7)=683, 658 in all.
-		Dim factor As Double = CDbl(nMaxFreq - nMinFreq + 1) / Acc
+		Dim factor As Double = (nMaxFreq - nMinFreq + 1) / Acc
 
 		For i As Integer = 0 To FFT_SIZE - 1
 			tmpHr(i) *= factor
@@ -544,7 +544,7 @@ Public Class IR
 
 		ReDim _IR_PlotTime(FFT_SIZE - 1)
 		For i As Integer = 0 To _IR_PlotTime.Length - 1
-			_IR_PlotTime(i) = CDbl((i - FFT_SIZE / 2) * 1000 / Fs)
+			_IR_PlotTime(i) = (i - FFT_SIZE / 2) * 1000 / Fs
 		Next
 
 		Dim IRComplex() As Complex.ComplexDouble = FFT.FFT_Radix2(False, Utils.FFTShift(tmpHr), FFT_SIZE)
@@ -553,7 +553,7 @@ Public Class IR
 		For i As Integer = 0 To FFT_SIZE \ 2
 			Dim d As Double = System.Math.Pow(IRComplex(i).R, 2) + System.Math.Pow(IRComplex(i).I, 2)
 			_IR_Magn(i) = 10d * System.Math.Log10(d + 1.0E-20)
-			_IR_MagnFreq(i) = CDbl(i) * FreqRes
+			_IR_MagnFreq(i) = i * FreqRes
 		Next
 
 		Dim UnwrapDat() As Double = Utils.Unwrap(Utils.Angle(IRComplex))
@@ -561,7 +561,7 @@ Public Class IR
 		ReDim _IR_GroupDelayFreq(FFT_SIZE \ 2 - 1)
 		For i As Integer = 0 To FFT_SIZE \ 2 - 1
 			_IR_GroupDelay(i) = -FFT_SIZE * 1000 / (2d * System.Math.PI * Fs) * (UnwrapDat(i + 1) - UnwrapDat(i))
-			_IR_GroupDelayFreq(i) = CDbl(i + 1) * FreqRes
+			_IR_GroupDelayFreq(i) = (i + 1) * FreqRes
 		Next
 	End Sub
 
