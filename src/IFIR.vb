@@ -762,13 +762,13 @@ Public Class IFIR
         Next
 
         ' Init _IRxFIR_GroupDelay[]
-        Dim TinstPhase() As Double
-        TinstPhase = Utils.Unwrap(Utils.Angle(IRSpec))
+        Dim IRxFIRPhase() As Double
+        IRxFIRPhase = Utils.Unwrap(Utils.Angle(IRSpec))
 
         ReDim _IRxFIR_GroupDelay(2047)
 
         For i As Integer = 0 To 2047
-            _IRxFIR_GroupDelay(i) = -FFT_SIZE * 1000.0 / (2 * Math.PI * _Fs) * (TinstPhase(i + 1) - TinstPhase(i))
+            _IRxFIR_GroupDelay(i) = -FFT_SIZE * 1000.0 / (2 * Math.PI * _Fs) * (IRxFIRPhase(i + 1) - IRxFIRPhase(i))
         Next
 
         Return Clipping
@@ -776,11 +776,11 @@ Public Class IFIR
     End Function
 
     Private Function FFT_Filt(ByVal Filter() As Double, ByVal x() As Double) As Double()
-        Dim FiltLU As Integer = Utils.NextPowerOfTwo(Filter.Length + x.Length - 1)
+        Dim pow As Integer = Utils.NextPowerOfTwo(Filter.Length + x.Length - 1)
         ' NextPowerOfTwo is used as an exponent. NFFT must cover Filter.Length + x.Length - 1
         ' so that circular convolution equals linear convolution; for example, 640 + 4096 - 1
         ' = 4735 needs 8192.
-        Dim NFFT As Integer = CInt(Math.Pow(2.0, FiltLU))
+        Dim NFFT As Integer = CInt(Math.Pow(2.0, pow))
 
         Dim FilterSpec() As Complex.ComplexDouble = FFT.FFT_Radix2(False, Filter, NFFT)
         Dim Spectrum() As Complex.ComplexDouble = FFT.FFT_Radix2(False, x, NFFT)

@@ -151,14 +151,14 @@ Public Class IR
 		InvReader.Close()
 
 		Dim SweepWavReader As New WaveFileReader(SweepWav)
-		Dim s2 As Single() = New Single(CInt(SweepWavReader.SampleCount - 1)) {}
+		Dim SweepSamples As Single() = New Single(CInt(SweepWavReader.SampleCount - 1)) {}
 		Dim SweepSampleProv As ISampleProvider = SweepWavReader.ToSampleProvider()
-		SweepSampleProv.Read(s2, 0, CInt(SweepWavReader.SampleCount))
+		SweepSampleProv.Read(SweepSamples, 0, CInt(SweepWavReader.SampleCount))
 
 		Dim myWriter As WaveFileWriter = Nothing
 		Try
 			myWriter = New WaveFileWriter("tmp.wav", SweepWavReader.WaveFormat)
-			myWriter.WriteSamples(s2, 0, s2.Length)
+			myWriter.WriteSamples(SweepSamples, 0, SweepSamples.Length)
 
 			' Silence after the sweep records the decay tail, e.g. 48000 Hz and 500 ms gives 48000
 			' * 4500 / 1000 = 216000 zero samples.
@@ -241,14 +241,14 @@ Public Class IR
 		AsioDev.InputChannelOffset = RecCh
 		AsioDev.ChannelOffset = PlayCh
 		Dim TestWavReader As New WaveFileReader(TestWav)
-		Dim s2 As Single() = New Single(CInt(TestWavReader.SampleCount - 1)) {}
-		Dim SweepSampleProv As ISampleProvider = TestWavReader.ToSampleProvider()
-		SweepSampleProv.Read(s2, 0, CInt(TestWavReader.SampleCount))
+		Dim TestSamples As Single() = New Single(CInt(TestWavReader.SampleCount - 1)) {}
+		Dim TestSampleProv As ISampleProvider = TestWavReader.ToSampleProvider()
+		TestSampleProv.Read(TestSamples, 0, CInt(TestWavReader.SampleCount))
 
 		Dim myWriter As WaveFileWriter = Nothing
 		Try
 			myWriter = New WaveFileWriter("tmp.wav", TestWavReader.WaveFormat)
-			myWriter.WriteSamples(s2, 0, s2.Length)
+			myWriter.WriteSamples(TestSamples, 0, TestSamples.Length)
 
 			' The mic test appends 4 s of silence, i.e. 4 * Fs zero samples. Samples are never
 			' written to disk; only the peak is tracked.
@@ -493,8 +493,8 @@ Public Class IR
 				PeakIndex = i
 			End If
 		Next
-		Dim SMin As Integer = 300
-		Dim SMax As Integer = 8000
+		Dim MinFreq As Integer = 300
+		Dim MaxFreq As Integer = 8000
 
 		Dim BwMs As Integer = 5
 		Dim FadeMs As Integer = 5
@@ -518,8 +518,8 @@ Public Class IR
 			tmpHr(CInt(FFT_SIZE / 2 - FadeSamples + i - 1)) = x(StartSample + i) * Win(i)
 		Next
 		Dim FreqRes As Double = Fs / FFT_SIZE
-		Dim nMinFreq As Integer = CInt(Math.Round(SMin / FreqRes))
-		Dim nMaxFreq As Integer = CInt(Math.Round(SMax / FreqRes))
+		Dim nMinFreq As Integer = CInt(Math.Round(MinFreq / FreqRes))
+		Dim nMaxFreq As Integer = CInt(Math.Round(MaxFreq / FreqRes))
 
 		Dim Samples() As Complex.ComplexDouble = FFT.FFT_Radix2(False, tmpHr, FFT_SIZE)
 
@@ -528,7 +528,7 @@ Public Class IR
 			Acc += Math.Sqrt(System.Math.Pow(Samples(i).R, 2) + System.Math.Pow(Samples(i).I, 2))
 		Next
 
-		' Scales so the mean magnitude over SMin..SMax Hz is 1. At 48 kHz the bins run from
+		' Scales so the mean magnitude over MinFreq..MaxFreq Hz is 1. At 48 kHz the bins run from
 		' round(25.6)=26 to round(682.7)=683, 658 in all.
 		Dim factor As Double = (nMaxFreq - nMinFreq + 1) / Acc
 
